@@ -251,7 +251,7 @@ Public Class frmDownload
         Next
         For Element2 = 0 To DirList.Length - 1
 
-            CurFileName = DirList(Element2).Substring(DirList(Element2).LastIndexOf("\") + 1, DirList(Element2).Length - DirList(Element2).LastIndexOf("\") - 1)
+            CurFileName = Path.GetFileName(DirList(Element2))
 
             ' Check exist
             If Not Directory.Exists(ApplicationPath & updateDir & CurFileName) Then
