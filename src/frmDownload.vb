@@ -101,6 +101,7 @@ Public Class frmDownload
                     bError = True
                     MessageBox.Show("Error: " & ex.Message)
                 End Try
+                ProgressBar1.Maximum = 700
 
                 If Not bError Then
                     isDownloadOK = True
@@ -173,6 +174,7 @@ Public Class frmDownload
                     bError = True
                     MessageBox.Show("Error: " & ex.Message)
                 End Try
+                ProgressBar1.Maximum = 700
 
                 If Not bError Then
                     isDownloadOK = True
