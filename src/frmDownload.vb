@@ -297,7 +297,7 @@ Public Class frmDownload
             CurrentAgentVersion = retS(1)
 
             If CurrentVersion = "NeedUpdate" Or CurrentAgentVersion = "NeedUpdate" Then
-                Me.Show()
+                Me.Hide() : Me.Show()
                 ProgressBar1.Value = 0
                 Label1.Text = "Có phiên bản mới. Bắt đầu quá trình cập nhật..." : ProgressBar1.Value = 10 : Me.Refresh()
 
