@@ -123,6 +123,7 @@ Public Class frmDownload
                     Dim zip As New SharpZipLib.Zip.ZipFile(TempFile)
                     For Each entry As SharpZipLib.Zip.ZipEntry In zip
                         If Not entry.IsDirectory Then
+                            If Not Path.GetFullPath(TempDir & "\" & entry.Name.ToString()).StartsWith(Path.GetFullPath(TempDir & "\")) Then Throw New IOException("Invalid entry name: " & entry.Name)
                             If entry.Name.ToString().IndexOf("/") >= 0 Then
                                 Directory.CreateDirectory(TempDir & "\" & entry.Name.ToString().Substring(0, entry.Name.ToString().LastIndexOf("/")).Replace("/", "\"))
                             End If
@@ -196,6 +197,7 @@ Public Class frmDownload
                     Dim zip As New SharpZipLib.Zip.ZipFile(TempFile)
                     For Each entry As SharpZipLib.Zip.ZipEntry In zip
                         If Not entry.IsDirectory Then
+                            If Not Path.GetFullPath(TempDir & "\" & entry.Name.ToString()).StartsWith(Path.GetFullPath(TempDir & "\")) Then Throw New IOException("Invalid entry name: " & entry.Name)
                             If entry.Name.ToString().IndexOf("/") >= 0 Then
                                 Directory.CreateDirectory(TempDir & "\" & entry.Name.ToString().Substring(0, entry.Name.ToString().LastIndexOf("/")).Replace("/", "\"))
                             End If
