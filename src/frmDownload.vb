@@ -135,6 +135,7 @@ Public Class frmDownload
                                 outStream.Write(buffer, 0, bytesRead)
                             Loop
                             outStream.Close()
+                            inStream.Close()
                         End If
                     Next
                     zip.Close()
@@ -209,6 +210,7 @@ Public Class frmDownload
                                 outStream.Write(buffer, 0, bytesRead)
                             Loop
                             outStream.Close()
+                            inStream.Close()
                         End If
                     Next
                     zip.Close()
