@@ -253,7 +253,11 @@ Public Class frmDownload
         For Element = 0 To FileList.Length - 1
 
             ' Copy the file
-            File.Copy(FileList(Element), ApplicationPath & updateDir & Path.GetFileName(FileList(Element)), True)
+            Try
+                File.Copy(FileList(Element), ApplicationPath & updateDir & Path.GetFileName(FileList(Element)), True)
+            Catch ex As Exception
+                MessageBox.Show("Error: " & ex.Message)
+            End Try
         Next
         For Element2 = 0 To DirList.Length - 1
 

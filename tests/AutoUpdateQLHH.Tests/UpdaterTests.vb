@@ -70,20 +70,62 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub GoesOnCopyingPastAFileInUseAndTellsOfIt()
+        Dim updates As String = Path.Combine(Work, "updates")
+        Directory.CreateDirectory(Path.Combine(updates, "GeneralUpdate", "sub"))
+        File.WriteAllText(Path.Combine(updates, "GeneralUpdate", "sub", "part.txt"), "part")
+        File.WriteAllText(Path.Combine(updates, "GeneralUpdate", "helper"), "new helper")
+        ' A program of the folder that is running: Linux refuses to write over it, as Windows refuses a locked file.
+        File.Copy("/bin/sleep", Path.Combine(App, "helper"))
+        Dim helper As Process = Process.Start(Path.Combine(App, "helper"), "600")
+
+        Dim port As Integer = FreePort()
+        Dim server As Process = StartServer(port, updates, New List(Of String))
+        Try
+            ' A message box, a shown window without a title beside the root window, tells of the failure: close it.
+            Dim updater As Process = StartUpdater(port)
+            Dim told As Boolean = False
+            For i As Integer = 1 To 240
+                If updater.HasExited Then Exit For
+                Dim xdotool As New ProcessStartInfo("xdotool", "search --onlyvisible --maxdepth 1 --name ^$")
+                xdotool.UseShellExecute = False
+                xdotool.RedirectStandardOutput = True
+                Dim windows() As String = Process.Start(xdotool).StandardOutput.ReadToEnd().Split(New Char() {ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)
+                If windows.Length > 1 Then
+                    told = True
+                    Process.Start("xdotool", "key --window " & windows.Last() & " Return").WaitForExit()
+                End If
+                Thread.Sleep(500)
+            Next
+            Assert.True(updater.HasExited, "the updater did not end")
+            Assert.True(told, "no message told of the file that could not be replaced")
+            Assert.Equal("part", File.ReadAllText(Path.Combine(App, "sub", "part.txt")))
+            WaitForStarts(1)
+        Finally
+            helper.Kill()
+            server.Kill()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StartsTheMainProgramWhenTheServiceIsUnreachable()
         RunUpdater(FreePort())
         WaitForStarts(1)
     End Sub
 
     Private Sub RunUpdater(ByVal port As Integer)
+        Dim updater As Process = StartUpdater(port)
+        Assert.True(updater.WaitForExit(120000), "the updater did not end")
+    End Sub
+
+    Private Function StartUpdater(ByVal port As Integer) As Process
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(App, "AutoUpdateQLHH.exe") & """")
         info.UseShellExecute = False
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         info.EnvironmentVariables("TEMP") = TempDir
         info.EnvironmentVariables("http_proxy") = "http://127.0.0.1:" & port
-        Dim updater As Process = Process.Start(info)
-        Assert.True(updater.WaitForExit(120000), "the updater did not end")
-    End Sub
+        Return Process.Start(info)
+    End Function
 
     Private Function StartServer(ByVal port As Integer, ByVal updates As String, ByVal log As List(Of String)) As Process
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(Bin, "UpdateServer.exe") & """ " & port & " """ & updates & """")
