@@ -46,6 +46,7 @@ Public Class frmDownload
         Try
             Process.Start(ApplicationPath & "\" & AppFileName)
         Catch ex As Exception
+            MessageBox.Show("Error: " & ex.Message)
         Finally
             Application.Exit()
         End Try
