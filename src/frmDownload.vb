@@ -113,7 +113,7 @@ Public Class frmDownload
                     Me.Refresh()
 
                     Dim bufferSize As Integer = 2048
-                    Dim buffer(2048) As Byte
+                    Dim buffer(bufferSize) As Byte
                     Dim bytesRead As Integer
                     Dim inStream As Stream
                     Dim outStream As FileStream
@@ -188,7 +188,7 @@ Public Class frmDownload
                     Me.Refresh()
 
                     Dim bufferSize As Integer = 2048
-                    Dim buffer(2048) As Byte
+                    Dim buffer(bufferSize) As Byte
                     Dim bytesRead As Integer
                     Dim inStream As Stream
                     Dim outStream As FileStream
