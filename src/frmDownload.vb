@@ -124,12 +124,12 @@ Public Class frmDownload
                     Dim zip As New SharpZipLib.Zip.ZipFile(TempFile)
                     For Each entry As SharpZipLib.Zip.ZipEntry In zip
                         If Not entry.IsDirectory Then
-                            If Not Path.GetFullPath(TempDir & "\" & entry.Name.ToString()).StartsWith(Path.GetFullPath(TempDir & "\")) Then Throw New IOException("Invalid entry name: " & entry.Name)
-                            If entry.Name.ToString().IndexOf("/") >= 0 Then
-                                Directory.CreateDirectory(TempDir & "\" & entry.Name.ToString().Substring(0, entry.Name.ToString().LastIndexOf("/")).Replace("/", "\"))
+                            If Not Path.GetFullPath(TempDir & "\" & entry.Name).StartsWith(Path.GetFullPath(TempDir & "\")) Then Throw New IOException("Invalid entry name: " & entry.Name)
+                            If entry.Name.IndexOf("/") >= 0 Then
+                                Directory.CreateDirectory(TempDir & "\" & entry.Name.Substring(0, entry.Name.LastIndexOf("/")).Replace("/", "\"))
                             End If
                             inStream = zip.GetInputStream(entry)
-                            outStream = File.OpenWrite(TempDir & "\" & entry.Name.ToString())
+                            outStream = File.OpenWrite(TempDir & "\" & entry.Name)
                             Do
                                 bytesRead = inStream.Read(buffer, 0, bufferSize)
                                 If bytesRead <= 0 Then Exit Do
@@ -199,12 +199,12 @@ Public Class frmDownload
                     Dim zip As New SharpZipLib.Zip.ZipFile(TempFile)
                     For Each entry As SharpZipLib.Zip.ZipEntry In zip
                         If Not entry.IsDirectory Then
-                            If Not Path.GetFullPath(TempDir & "\" & entry.Name.ToString()).StartsWith(Path.GetFullPath(TempDir & "\")) Then Throw New IOException("Invalid entry name: " & entry.Name)
-                            If entry.Name.ToString().IndexOf("/") >= 0 Then
-                                Directory.CreateDirectory(TempDir & "\" & entry.Name.ToString().Substring(0, entry.Name.ToString().LastIndexOf("/")).Replace("/", "\"))
+                            If Not Path.GetFullPath(TempDir & "\" & entry.Name).StartsWith(Path.GetFullPath(TempDir & "\")) Then Throw New IOException("Invalid entry name: " & entry.Name)
+                            If entry.Name.IndexOf("/") >= 0 Then
+                                Directory.CreateDirectory(TempDir & "\" & entry.Name.Substring(0, entry.Name.LastIndexOf("/")).Replace("/", "\"))
                             End If
                             inStream = zip.GetInputStream(entry)
-                            outStream = File.OpenWrite(TempDir & "\" & entry.Name.ToString())
+                            outStream = File.OpenWrite(TempDir & "\" & entry.Name)
                             Do
                                 bytesRead = inStream.Read(buffer, 0, bufferSize)
                                 If bytesRead <= 0 Then Exit Do
@@ -366,7 +366,7 @@ Public Class frmDownload
             'any files in the folder the program is installed in:
             Dim d As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
             For Each f As IO.FileInfo In d.GetFiles()
-                Dim fn As String = f.DirectoryName.ToString() + "\" + f.Name.ToString()
+                Dim fn As String = f.DirectoryName + "\" + f.Name
                 Dim attr As String = f.Attributes.ToString()
                 If InStr(attr, "ReadOnly") Then
                     System.IO.File.SetAttributes(fn, IO.FileAttributes.Normal)
